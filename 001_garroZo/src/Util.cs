@@ -2,12 +2,8 @@ using OBRIVIA.Processing;
 using System;
 
 using OBRIVIA.Utilities.General;
-using OBRIVIA.Utilities.Security;
 using OBRIVIA.Objects;
 using System.Data.Common;
-using OBRIVIA.Utilities.Extensions;
-using OBRIVIA.Entity;
-using OBRIVIA.LiteDB;
 using System.Security.Policy;
 using Microsoft.VisualBasic;
 

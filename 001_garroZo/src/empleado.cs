@@ -6,7 +6,6 @@ using System.Text;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Objects;
 using System.Data.Common;
-using OBRIVIA.Utilities.Security;
 
 namespace garroZo
 {

@@ -1,0 +1,8 @@
+#!/bin/sh
+# Loads the database anew, builds everything and runs all the tests under Mono.
+set -e
+cd "$(dirname "$0")"
+db/setup.sh
+dotnet build -v q -nologo OBRIVIA.slnx
+export MONO_IOMAP=all
+mono tests/bin/Debug/net48/ProcessTests.exe --settings test.runsettings
