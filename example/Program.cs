@@ -10,7 +10,7 @@ using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
 using OBRIVIA.Mocks;
 using OBRIVIA.Objects;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Web;
 
 public static class Program
@@ -51,7 +51,7 @@ public static class Program
         var ret = new ProcessHelper { ConfToken = GlobalVars.ConfToken };
         string[] part = line.Split('|');
         int dot = part[0].LastIndexOf('.');
-        var type = new[] { typeof(garroZo.Util).Assembly }
+        var type = new[] { typeof(garroZo.Util).Assembly, typeof(CalleVio.Print).Assembly }
             .Select(a => a.GetType(part[0].Substring(0, dot))).First(t => t != null);
         var method = type.GetMethod(part[0].Substring(dot + 1));
         var parameters = method.GetParameters();

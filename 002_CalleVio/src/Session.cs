@@ -6,10 +6,9 @@ using System.Data.Common;
 using System.Data.SqlClient;
 using OBRIVIA.Configuration.Tokens;
 using OBRIVIA.Data;
-using OBRIVIA.Processing.ProcessManager;
+using static OBRIVIA.Processing.ProcessManager;
 using OBRIVIA.Utilities.General;
 using OBRIVIA.Web;
-using OBRIVIA.Web.ExceptionManager;
 using OBRIVIA.Objects;
 
 namespace CalleVio

@@ -52,17 +52,21 @@ Namespace Configuration.Tokens
 
 End Namespace
 
-Namespace Processing.ProcessManager
+Namespace Processing
 
-    ' What a process method reports to the host.
-    Public Class ProcessHelper
-        Public Property ConfToken As Configuration.Tokens.ConfToken
-        Public Property Success As Boolean
-        Public Property SuccessMessage As String
-        Public Property WarningMessage As String
-        Public Property LastException As Exception
-        Public Property JSCode As String
-        Public Property Data As Object
+    Public Class ProcessManager
+
+        ' What a process method reports to the host.
+        Public Class ProcessHelper
+            Public Property ConfToken As Configuration.Tokens.ConfToken
+            Public Property Success As Boolean
+            Public Property SuccessMessage As String
+            Public Property WarningMessage As String
+            Public Property LastException As Exception
+            Public Property JSCode As String
+            Public Property Data As Object
+        End Class
+
     End Class
 
 End Namespace
