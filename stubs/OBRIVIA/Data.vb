@@ -31,8 +31,9 @@ Namespace Data
             _sqlContext = connection.SQLContext
         End Sub
 
+        ' User variables are let through: a SQL context may set them.
         Private Function Connect() As MySqlConnection
-            Dim cn As New MySqlConnection(_connectionString)
+            Dim cn As New MySqlConnection(New MySqlConnectionStringBuilder(_connectionString) With {.AllowUserVariables = True}.ConnectionString)
             cn.Open()
             Using cmd As New MySqlCommand("SET SESSION sql_mode='MSSQL'", cn)
                 cmd.ExecuteNonQuery()
