@@ -99,6 +99,7 @@ Public Class GipeControllerTest
     ''' <summary>
     ''' The category lets a test run filter this method out by name.
     ''' </summary>
+    <TestMethod()>
     <TestCategory("ExcludeClient")>
     Public Sub TestGipeController()
         ' Assert failures throw AssertFailedException. Inside each stage's Try that exception
@@ -242,7 +243,7 @@ Public Class GipeControllerTest
                 End If
 
                 'now sets the return entity and resume the execution
-                jr = gc.setWorkflowStepEntity(iVal, 0, "sysUser", "UserName='admin'")
+                jr = gc.setWorkflowStepEntity(iVal, iStepId, "sysUser", "UserName='admin'")
 
                 If TypeOf jr.Data Is Jerror Then Throw New InvalidOperationException(DirectCast(jr.Data, Jerror).message)
 

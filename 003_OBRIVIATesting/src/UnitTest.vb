@@ -26,7 +26,7 @@ Imports Microsoft.VisualStudio.TestTools.UnitTesting
   End Sub
 
   Public Function AsertFormatException(ByVal ex As Exception, Optional ByVal text As String = "") As String
-    Return ReadInnerExceptions(ex)
+    Return ReadInnerExceptions(ex, text)
   End Function
   Private Function ReadInnerExceptions(ByVal ex As Exception, Optional ByVal text As String = "") As String
     Dim lText = ex.Message

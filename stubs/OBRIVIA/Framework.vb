@@ -80,6 +80,28 @@ Namespace Utilities.General
         End Function
     End Class
 
+    Public Class KeyValuePairs
+        Public Property Key As String
+        Public Property Value As Object
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(key As String, value As Object)
+            Me.Key = key
+            Me.Value = value
+        End Sub
+    End Class
+
+    ' An error as a controller answers it.
+    Public Class Jerror
+        Public Property message As String
+
+        Public Sub New(ex As Exception)
+            message = ex.Message
+        End Sub
+    End Class
+
 End Namespace
 
 Namespace Caching
