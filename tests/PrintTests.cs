@@ -26,6 +26,20 @@ public class PrintTests : HostTest
     }
 
     [TestMethod]
+    public void GetPrinter_MakesTheSavedPrintersMatchTheQueues()
+    {
+        Queues("A", "B");
+        Sql(Data, "DELETE FROM TempAsis_Temp_Impresoras_Crystal");
+        Sql(Data, "INSERT INTO TempAsis_Temp_Impresoras_Crystal VALUES ('B'), ('C')");
+        for (int run = 1; run <= 2; run++)
+        {
+            var ret = Program.Call("CalleVio.Print.GetPrinter|Albaranes||");
+            Assert.IsTrue(ret.Success, ret.LastException?.Message);
+            Assert.AreEqual("A,B", Value(Data, "SELECT GROUP_CONCAT(Impresora ORDER BY Impresora) FROM TempAsis_Temp_Impresoras_Crystal"), "run " + run);
+        }
+    }
+
+    [TestMethod]
     public void AssignPrinter_KeepsOnePrinterPerTerminalAndReport()
     {
         Sql(Data, "DELETE FROM TempAsis_Terminales_Impresoras");
