@@ -69,6 +69,15 @@ Namespace Data
             End Try
         End Function
 
+        ' Parameters from their names and values, in turn.
+        Friend Shared Function Params(ParamArray nameValues As Object()) As List(Of DbParameter)
+            Dim list As New List(Of DbParameter)
+            For i As Integer = 0 To nameValues.Length - 1 Step 2
+                list.Add(New MySqlParameter(CStr(nameValues(i)), nameValues(i + 1)))
+            Next
+            Return list
+        End Function
+
         ' Rows affected; a failure is kept in LastException and gives -1.
         Public Function ExecuteSql(sql As String, Optional params As List(Of DbParameter) = Nothing) As Integer
             Try
@@ -106,13 +115,14 @@ Namespace Data
                 result = Run(name, Nothing, Function(cmd)
                                                 cmd.CommandType = CommandType.StoredProcedure
                                                 MySqlCommandBuilder.DeriveParameters(cmd)
+                                                Dim key As Func(Of MySqlParameter, String) = Function(p) p.ParameterName.TrimStart("@"c)
                                                 For Each p As MySqlParameter In cmd.Parameters
-                                                    If params.ContainsKey(p.ParameterName.TrimStart("@"c)) Then p.Value = params(p.ParameterName.TrimStart("@"c))
+                                                    If params.ContainsKey(key(p)) Then p.Value = params(key(p))
                                                 Next
                                                 Dim ds As New DataSet
                                                 Call New MySqlDataAdapter(cmd).Fill(ds)
                                                 For Each p As MySqlParameter In cmd.Parameters
-                                                    If p.Direction <> ParameterDirection.Input Then params(p.ParameterName.TrimStart("@"c)) = p.Value
+                                                    If p.Direction <> ParameterDirection.Input Then params(key(p)) = p.Value
                                                 Next
                                                 Return ds
                                             End Function)
@@ -162,8 +172,7 @@ Namespace Data
 
         ' One row per column of the table.
         Public Function GetObjectSchema(name As String) As DataTable
-            Return DataTable("SELECT COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @name",
-                             New List(Of DbParameter) From {New MySqlParameter("@name", name)})
+            Return DataTable("SELECT COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @name", Params("@name", name))
         End Function
     End Class
 

@@ -14,8 +14,8 @@ Namespace Configuration.Tokens
             UserSecurity = New UserSecurity(connections)
             ObjectsConfiguration = New ObjectsConfiguration(connections("ConfConnectionString"))
             UserSecurity.DefaultVars("currentUserLogin") = login
-            Dim user As DataTable = New DataManager(connections("ConfConnectionString")).DataTable("SELECT Reference, SubReference FROM AspNetUsers WHERE UserName = @login",
-                New List(Of Common.DbParameter) From {New MySqlConnector.MySqlParameter("@login", login)})
+            Dim user As DataTable = New DataManager(connections("ConfConnectionString")).DataTable(
+                "SELECT Reference, SubReference FROM AspNetUsers WHERE UserName = @login", DataManager.Params("@login", login))
             If user.Rows.Count > 0 Then
                 UserSecurity.DefaultVars("currentReference") = user.Rows(0)("Reference")
                 UserSecurity.DefaultVars("currentSubReference") = user.Rows(0)("SubReference")

@@ -3,9 +3,7 @@
 ' (Workflows, Workflows_Steps) and their executions (Workflows_Executions, Workflows_Executions_Nodes).
 ' A workflow runs its steps in order, here and now: a step waits for an entity from the user
 ' (ReturnParam NULL) or for the parameter that it returns.
-Imports System.Data.Common
 Imports System.Web.Mvc
-Imports MySqlConnector
 Imports OBRIVIA.Data
 Imports OBRIVIA.Objects
 Imports OBRIVIA.Utilities.General
@@ -35,14 +33,6 @@ Namespace Controlers.UI
 
         Private ReadOnly _dm As New DataManager("ConfConnectionString")
 
-        Private Shared Function Params(ParamArray nameValues As Object()) As List(Of DbParameter)
-            Dim list As New List(Of DbParameter)
-            For i As Integer = 0 To nameValues.Length - 1 Step 2
-                list.Add(New MySqlParameter(CStr(nameValues(i)), nameValues(i + 1)))
-            Next
-            Return list
-        End Function
-
         Private Function Answer(work As Func(Of Object)) As JsonResult
             Try
                 Return Json(work())
@@ -61,7 +51,7 @@ Namespace Controlers.UI
         End Function
 
         Private Function Load(name As String, version As Integer) As GipeWorkflow
-            Dim versions As DataTable = _dm.DataTable("SELECT Version, Descrip, Active FROM Workflows WHERE WorkflowName = @name ORDER BY Version", Params("@name", name))
+            Dim versions As DataTable = _dm.DataTable("SELECT Version, Descrip, Active FROM Workflows WHERE WorkflowName = @name ORDER BY Version", DataManager.Params("@name", name))
             Dim row As DataRow = versions.Rows.Cast(Of DataRow).First(Function(r) If(version = -1, CBool(r("Active")), CInt(r("Version")) = version))
             Dim wf As New GipeWorkflow With {.Name = name, .Descrip = CStr(row("Descrip")), .Version = CInt(row("Version")), .Active = CBool(row("Active"))}
             wf.Versions.AddRange(versions.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Version"))))
@@ -72,12 +62,12 @@ Namespace Controlers.UI
         ' makes it the active one.
         Public Function saveWorkflow(wf As GipeWorkflow) As JsonResult
             Return Answer(Function()
-                              Dim version As Integer = CInt(_dm.GetValue("SELECT MAX(Version) + 1 FROM Workflows WHERE WorkflowName = @name", Params("@name", wf.Name)))
+                              Dim version As Integer = CInt(_dm.GetValue("SELECT MAX(Version) + 1 FROM Workflows WHERE WorkflowName = @name", DataManager.Params("@name", wf.Name)))
                               _dm.ExecuteSqlWithError("UPDATE Workflows SET Active = 0 WHERE WorkflowName = @name;" &
                                   "INSERT INTO Workflows (WorkflowName, Version, Descrip, Active) VALUES (@name, @new, @descrip, 1);" &
                                   "INSERT INTO Workflows_Steps (WorkflowName, Version, StepOrder, NodeName, ReturnParam) " &
                                   "SELECT WorkflowName, @new, StepOrder, NodeName, ReturnParam FROM Workflows_Steps WHERE WorkflowName = @name AND Version = @old",
-                                  Params("@name", wf.Name, "@new", version, "@descrip", wf.Descrip, "@old", wf.Version))
+                                  DataManager.Params("@name", wf.Name, "@new", version, "@descrip", wf.Descrip, "@old", wf.Version))
                               Return Load(wf.Name, version)
                           End Function)
         End Function
@@ -89,7 +79,7 @@ Namespace Controlers.UI
         ' There is nothing to compile here: a version that has steps is ready to run.
         Public Function generateWorkflow(name As String, version As Integer) As JsonResult
             Return Answer(Function()
-                              If CInt(_dm.GetValue("SELECT COUNT(*) FROM Workflows_Steps WHERE WorkflowName = @name AND Version = @version", Params("@name", name, "@version", version))) = 0 Then
+                              If CInt(_dm.GetValue("SELECT COUNT(*) FROM Workflows_Steps WHERE WorkflowName = @name AND Version = @version", DataManager.Params("@name", name, "@version", version))) = 0 Then
                                   Throw New InvalidOperationException(String.Format("Workflow {0} version {1} has no steps", name, version))
                               End If
                               Return True
@@ -105,7 +95,7 @@ Namespace Controlers.UI
                                   "UPDATE Workflows_Executions SET ParentExecutionId = @id, MasterExecutionId = @id WHERE ExecutionId = @id;" &
                                   "INSERT INTO Workflows_Executions_Nodes (ExecutionId, StepOrder, NodeName, ReturnParam, StatusId, ResultId) " &
                                   "SELECT @id, StepOrder, NodeName, ReturnParam, 0, 0 FROM Workflows_Steps WHERE WorkflowName = @name AND Version = @version ORDER BY StepOrder;" &
-                                  "SELECT @id", Params("@name", name, "@version", version)))
+                                  "SELECT @id", DataManager.Params("@name", name, "@version", version)))
                               RunOn(id)
                               Return id
                           End Function)
@@ -113,8 +103,8 @@ Namespace Controlers.UI
 
         Public Function getWorkflowExecutionStatus(executionId As String) As JsonResult
             Return Answer(Function() New GipeDebugHelper With {
-                              .Execution = Rows(_dm.DataTable("SELECT * FROM Workflows_Executions WHERE ExecutionId = @id", Params("@id", executionId))),
-                              .Nodes = Rows(_dm.DataTable("SELECT * FROM Workflows_Executions_Nodes WHERE ExecutionId = @id ORDER BY Id", Params("@id", executionId)))})
+                              .Execution = Rows(_dm.DataTable("SELECT * FROM Workflows_Executions WHERE ExecutionId = @id", DataManager.Params("@id", executionId))),
+                              .Nodes = Rows(_dm.DataTable("SELECT * FROM Workflows_Executions_Nodes WHERE ExecutionId = @id ORDER BY Id", DataManager.Params("@id", executionId)))})
         End Function
 
         ' Gives the waiting step its entity, loaded by name and where, and runs on.
@@ -136,14 +126,14 @@ Namespace Controlers.UI
 
         Private Function WaitingNode(executionId As Integer, stepId As Integer, status As Integer) As DataRow
             Dim nodes As DataTable = _dm.DataTable("SELECT * FROM Workflows_Executions_Nodes WHERE Id = @step AND ExecutionId = @id AND StatusId = @status",
-                                                   Params("@step", stepId, "@id", executionId, "@status", status))
+                                                   DataManager.Params("@step", stepId, "@id", executionId, "@status", status))
             If nodes.Rows.Count = 0 Then Throw New InvalidOperationException(String.Format("Step {0} of execution {1} is not waiting for that", stepId, executionId))
             Return nodes.Rows(0)
         End Function
 
         Private Function Finish(stepId As Integer, executionId As Integer, result As Object) As Boolean
             _dm.ExecuteSqlWithError("UPDATE Workflows_Executions_Nodes SET StatusId = @status, ResultId = @ok, Result = @result WHERE Id = @step",
-                                    Params("@status", Finished, "@ok", ResultOk, "@result", result, "@step", stepId))
+                                    DataManager.Params("@status", Finished, "@ok", ResultOk, "@result", result, "@step", stepId))
             RunOn(executionId)
             Return True
         End Function
@@ -151,16 +141,16 @@ Namespace Controlers.UI
         ' The next step that has not started now waits; with none left the execution is finished.
         Private Sub RunOn(executionId As Integer)
             Dim nextNodes As DataTable = _dm.DataTable("SELECT Id, ReturnParam FROM Workflows_Executions_Nodes WHERE ExecutionId = @id AND StatusId = @notStarted ORDER BY StepOrder",
-                                                       Params("@id", executionId, "@notStarted", NotStarted))
+                                                       DataManager.Params("@id", executionId, "@notStarted", NotStarted))
             If nextNodes.Rows.Count = 0 Then
                 _dm.ExecuteSqlWithError("UPDATE Workflows_Executions SET StatusId = @status, ResultId = @ok WHERE ExecutionId = @id",
-                                        Params("@status", Finished, "@ok", ResultOk, "@id", executionId))
+                                        DataManager.Params("@status", Finished, "@ok", ResultOk, "@id", executionId))
                 Return
             End If
             Dim status As Integer = If(IsDBNull(nextNodes.Rows(0)("ReturnParam")), WaitingEntity, WaitingParams)
             _dm.ExecuteSqlWithError("UPDATE Workflows_Executions_Nodes SET StatusId = @status WHERE Id = @step;" &
                                     "UPDATE Workflows_Executions SET StatusId = @status WHERE ExecutionId = @id",
-                                    Params("@status", status, "@step", nextNodes.Rows(0)("Id"), "@id", executionId))
+                                    DataManager.Params("@status", status, "@step", nextNodes.Rows(0)("Id"), "@id", executionId))
         End Sub
 
     End Class
