@@ -60,10 +60,8 @@ Namespace Controlers.UI
         ' description is taken as the callers pass it; this stand-in keeps none.
         Public Function AddNewFields(objectName As String, fieldName As String, template As EFieldTypeTemplate, descrip As String) As JsonResult
             Try
-                Dim token As Configuration.Tokens.ConfToken = GlobalVars.ConfToken
-                Dim definition As DataRow = token.ObjectsConfiguration(objectName)
-                Call New DataManager(token.UserSecurity.ConnectionStrings(CStr(definition("ConnectionStringId")))).ExecuteSqlWithError(
-                    String.Format("ALTER TABLE [{0}] ADD [{1}] {2}", definition("Origin"), fieldName, ColumnTypes(template)))
+                Dim entity As New EntityObject(objectName, GlobalVars.ConfToken)
+                entity.DataManager.ExecuteSqlWithError(String.Format("ALTER TABLE [{0}] ADD [{1}] {2}", entity.Origin, fieldName, ColumnTypes(template)))
                 Return Json(True)
             Catch ex As Exception
                 Return Json(New Jerror(ex))

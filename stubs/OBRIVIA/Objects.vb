@@ -32,8 +32,8 @@ Namespace Objects
             _key = CStr(definition("ViewKeys"))
             DataManager = New DataManager(token.UserSecurity.ConnectionStrings(CStr(definition("ConnectionStringId"))))
             If where IsNot Nothing Then
-                Dim rows As DataRowCollection = DataManager.DataTable("SELECT * FROM [" & _origin & "] WHERE " & where).Rows
-                If rows.Count > 0 Then Load(rows(0))
+                Dim found As DataRowCollection = Rows(where)
+                If found.Count > 0 Then Load(found(0))
             End If
         End Sub
 
@@ -50,6 +50,11 @@ Namespace Objects
                 Return _origin
             End Get
         End Property
+
+        ' The object's rows, those that the where names, or all.
+        Friend Function Rows(where As String) As DataRowCollection
+            Return DataManager.DataTable("SELECT * FROM [" & _origin & "]" & If(where Is Nothing, "", " WHERE " & where)).Rows
+        End Function
 
         Private Sub Load(row As DataRow)
             For Each column As DataColumn In row.Table.Columns
@@ -105,7 +110,7 @@ Namespace Objects
         Public Sub New(name As String, where As String, token As ConfToken)
             Me.Name = name
             Dim source As New EntityObject(name, token)
-            For Each row As DataRow In source.DataManager.DataTable("SELECT * FROM [" & source.Origin & "]" & If(where Is Nothing, "", " WHERE " & where)).Rows
+            For Each row As DataRow In source.Rows(where)
                 Add(New EntityObject(source, row))
             Next
         End Sub
