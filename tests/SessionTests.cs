@@ -93,6 +93,7 @@ public class SessionTests : HostTest
         var ret = Program.Call("CalleVio.Session.PDAAfterLogoutERP|sysUser|UserName='admin'");
         Assert.IsTrue(ret.Success, ret.LastException?.Message);
         Assert.AreEqual(0, Convert.ToInt32(Value(Data, "SELECT COUNT(*) FROM PDA_Sesiones WHERE Abierta = 1 AND IdEmpleado = 1")));
+        CollectionAssert.AreEqual(new[] { "SET @IdDocSesion = NULL" }, ret.ConfToken.UserSecurity.ConnectionStrings[Data].SQLContext, "the logout's context replaces the login's");
 
         ret = Validate(id);
         Assert.AreEqual("La sesión de la PDA no está abierta. Vuelva a loguearse.", ret.WarningMessage);

@@ -27,15 +27,16 @@ namespace CalleVio
         /// </summary>
         public static bool GetPrinter(EntityCollection Entity, ref ProcessManager.ProcessHelper ret)
         {
+            Impersonate Imp = null;
             try
             {
-                Impersonate Imp = new Impersonate();
+                Imp = new Impersonate();
                 Imp.startImpersonation();
 
                 DataManager DB_AD = new OBRIVIA.Data.DataManager("DataConnectionString", false, ret.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"].SQLContext);
 
-                LocalPrintServer printServer = new LocalPrintServer();
-                PrintQueueCollection printQueues = printServer.GetPrintQueues();
+                using LocalPrintServer printServer = new LocalPrintServer();
+                using PrintQueueCollection printQueues = printServer.GetPrintQueues();
                 //==================================================================================
                 // Lee las impresoras guardadas
                 //==================================================================================
@@ -96,10 +97,6 @@ namespace CalleVio
                     conn.Close();
                 }
 
-                // Impersonation is undone only on the success path. If an exception is thrown, the
-                // catch returns without reaching this line.
-                Imp.undoImpersonation();
-
                 ret.Success = true;
 
                 return true;
@@ -113,6 +110,10 @@ namespace CalleVio
                 ret.LastException = e;
                 return false;
             }
+            finally
+            {
+                Imp?.undoImpersonation();
+            }
         }
 
         /// <summary>
@@ -121,6 +122,7 @@ namespace CalleVio
         /// </summary>
         public static bool AssignPrinter(EntityCollection Entity, int IdTerminal, string Impresora, ref ProcessManager.ProcessHelper ret)
         {
+            Impersonate Imp = null;
             try
             {
                 BaseCollection Response = new BaseCollection();
@@ -128,7 +130,7 @@ namespace CalleVio
                 // Identifica el nombre seleccionado del albaran
                 //==================================================================================
                 string nombreAlbaran = Entity.Name.ToString();
-                Impersonate Imp = new Impersonate();
+                Imp = new Impersonate();
                 Imp.startImpersonation();
                 DataManager DB_AD = new OBRIVIA.Data.DataManager("DataConnectionString", false, ret.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"].SQLContext);
                 DataManager DB_AD_Conf = new OBRIVIA.Data.DataManager("ConfConnectionString", false, ret.ConfToken.UserSecurity.ConnectionStrings["ConfConnectionString"].SQLContext);
@@ -144,22 +146,22 @@ namespace CalleVio
                 //==================================================================================
                 try
                 {
-                    // Delete-then-insert keeps a single assignment per terminal and report. The
-                    // two statements are separate calls, so a failure on the insert leaves the old
-                    // row already deleted.
+                    // Delete-then-insert keeps a single assignment per terminal and report. Both
+                    // run in one transaction, so a failure on the insert keeps the old row.
+                    DB_AD.BeginTrans();
                     DB_AD.DataTable("DELETE FROM [TempAsis_Terminales_Impresoras] WHERE IdTerminal = @IdTerminal AND ReportName = @ReportName ",
                         new List<DbParameter> { new SqlParameter("@IdTerminal", IdTerminal.ToString()), new SqlParameter("@ReportName", nombreReporte) });
                     DB_AD.DataTable("INSERT INTO [TempAsis_Terminales_Impresoras](IdTerminal, Impresora, ReportName) VALUES(@IdTerminal, @Impresora, @ReportName) ",
                         new List<DbParameter> { new SqlParameter("@IdTerminal", IdTerminal.ToString()), new SqlParameter("@Impresora", (object)Impresora ?? DBNull.Value), new SqlParameter("@ReportName", nombreReporte) });
+                    DB_AD.CommitTrans();
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
                     // Every failure of the delete or insert is reported with this one message,
-                    // whatever the actual cause. The original exception is not kept.
-                    throw new System.InvalidOperationException("El Terminal ya tiene asignada esta impresora para imprimir este tipo de albaran ");
+                    // whatever the actual cause. The original exception is kept as its inner one.
+                    DB_AD.RollbackTrans();
+                    throw new System.InvalidOperationException("El Terminal ya tiene asignada esta impresora para imprimir este tipo de albaran ", ex);
                 }
-
-                Imp.undoImpersonation();
 
                 ret.Data = Response;
                 ret.Success = true;
@@ -172,6 +174,10 @@ namespace CalleVio
                 ret.LastException = e;
                 return false;
             }
+            finally
+            {
+                Imp?.undoImpersonation();
+            }
         }
         /// <summary>
         /// This method prints the selected record of the delivery note on the printer assigned to
@@ -179,6 +185,7 @@ namespace CalleVio
         /// </summary>
         public static bool Printer(EntityObject Entity, int IdTerminal, ref ProcessManager.ProcessHelper ret)
         {
+            Impersonate Imp = null;
             try
             {
 
@@ -201,7 +208,7 @@ namespace CalleVio
                 //==================================================================================
                 // Configura la conexion con el servidor
                 //==================================================================================
-                Impersonate Imp = new Impersonate();
+                Imp = new Impersonate();
                 Imp.startImpersonation();
                 DataManager DB_AD = new OBRIVIA.Data.DataManager("DataConnectionString", false, ret.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"].SQLContext);
                 DataManager DB_AD_Conf = new OBRIVIA.Data.DataManager("ConfConnectionString", false, ret.ConfToken.UserSecurity.ConnectionStrings["ConfConnectionString"].SQLContext);
@@ -249,7 +256,7 @@ namespace CalleVio
                 //==================================================================================
                 // Comienza a configurar el reporte
                 //==================================================================================
-                ReportDocument oReport = new ReportDocument();
+                using ReportDocument oReport = new ReportDocument();
                 oReport.Load(pathReports);
 
                 //==================================================================================
@@ -330,11 +337,6 @@ namespace CalleVio
                 // PrintToPrinter(0, true, 0, 0) prints one copy, collated. Passing 0 for both
                 // start and end page prints all pages.
                 oReport.PrintToPrinter(0, true, 0, 0);
-                // Dispose is skipped if printing throws, because the exception jumps straight to
-                // the catch.
-                oReport.Dispose();
-
-                Imp.undoImpersonation();
 
                 ret.Data = Response;
                 ret.Success = true;
@@ -346,6 +348,10 @@ namespace CalleVio
                 ret.Success = false;
                 ret.LastException = e;
                 return false;
+            }
+            finally
+            {
+                Imp?.undoImpersonation();
             }
         }
     }

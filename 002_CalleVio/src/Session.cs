@@ -240,6 +240,8 @@ namespace CalleVio
                         {
                             SQLContextTemp.Add(sqlRow["SQLInstruction"]);
                         }
+
+                        ret.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"].SQLContext = SQLContextTemp;
                     }
                     else
                     {

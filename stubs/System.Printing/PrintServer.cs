@@ -7,7 +7,7 @@ using System.Linq;
 
 namespace System.Printing
 {
-    public class LocalPrintServer
+    public class LocalPrintServer : IDisposable
     {
         public PrintQueueCollection GetPrintQueues()
         {
@@ -16,10 +16,17 @@ namespace System.Printing
             if (Directory.Exists(spool)) queues.AddRange(Directory.GetDirectories(spool).OrderBy(f => f).Select(f => new PrintQueue(f)));
             return queues;
         }
+
+        public void Dispose()
+        {
+        }
     }
 
-    public class PrintQueueCollection : List<PrintQueue>
+    public class PrintQueueCollection : List<PrintQueue>, IDisposable
     {
+        public void Dispose()
+        {
+        }
     }
 
     public class PrintQueue
