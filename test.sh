@@ -10,4 +10,4 @@ mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe > stubs/SqlServer/bin/listeni
 trap "kill $!" EXIT
 for i in $(seq 50); do [ -s stubs/SqlServer/bin/listening ] && break; sleep 0.2; done
 mono tests/bin/Debug/net48/ProcessTests.exe --settings test.runsettings
-mono 003_OBRIVIATesting/src/bin/Debug/net48/OBRIVIATesting.exe --settings test.runsettings
+mono OBRIVIA.Testing/bin/Debug/net48/OBRIVIATesting.exe --settings test.runsettings
