@@ -81,7 +81,7 @@ namespace CalleVio
                         // Rows[0] needs the machine to exist as an article. With no row, or a null
                         // description, an exception is thrown and caught, and login reports
                         // failure after the session was already created.
-                        DataTable result = localDM.DataTable("SELECT Descrip from Articulos WHERE IdArticulo=@IdMaquina", new List<DbParameter> { new SqlParameter("@IdMaquina", (object)IdMaquina ?? string.Empty) });
+                        DataTable result = localDM.DataTable("SELECT Descrip from Articulos WHERE IdArticulo=@IdMaquina", new List<DbParameter> { new SqlParameter("@IdMaquina", IdMaquina ?? string.Empty) });
                         nombre_maquina = (string) result.Rows[0][0];
 
                         result = localDM.DataTable("SELECT dbo.fundameIdDocsesion()");
@@ -89,7 +89,7 @@ namespace CalleVio
                         // session id the client must send back to PDAValidaSesion.
                         iMiSesionIdDocSesion = (int)result.Rows[0][0];
 
-                        result = localDM.DataTable("SELECT IdTipoMaquina, IdSubtipoMaq from Articulos_Maquinas WHERE IdArticulo = @IdMaquina", new List<DbParameter> { new SqlParameter("@IdMaquina", (object)IdMaquina ?? string.Empty) });
+                        result = localDM.DataTable("SELECT IdTipoMaquina, IdSubtipoMaq from Articulos_Maquinas WHERE IdArticulo = @IdMaquina", new List<DbParameter> { new SqlParameter("@IdMaquina", IdMaquina ?? string.Empty) });
                         // Only the first column (IdTipoMaquina) is used. The machine must have a
                         // row in Articulos_Maquinas with a non-null type.
                         iMiSesionIdTipoMaquina = (int)result.Rows[0][0];
@@ -307,8 +307,6 @@ namespace CalleVio
                     DataManager localDM = new DataManager("DataConnectionString", false, ret.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"].SQLContext);
 
                     DataSet resultMsg = new DataSet();
-
-                    ArrayList SQLContext = ret.ConfToken.UserSecurity.ConnectionStrings["DataConnectionString"].SQLContext;
 
                     instructionsParams.Add("IdDocSesion", IdDocSesionJS);
                     instructionsParams.Add("IdAplicacion", OBRIVIA.Config.AppSettings["ProjectName"].Value);
