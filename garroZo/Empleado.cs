@@ -79,7 +79,7 @@ namespace garroZo
             OBRIVIA.Data.DataManager DataManager = new OBRIVIA.Data.DataManager("ConfConnectionString");
             // The lower-cased login becomes the UserName; eMail is the employee's address, also
             // lower-cased.
-            String Email = Login.ToLower();
+            String UserName = Login.ToLower();
             // Entity["E_Mail"] is read here, before the blank check below, so a null value throws
             // before the try and never reaches the catch.
             String eMail = Entity["E_Mail"].ToString().ToLower();
@@ -107,9 +107,9 @@ namespace garroZo
                     throw new InvalidOperationException(String.Format("Ya existe un usuario con e-mail {0}", eMail));
                 }
 
-                if (Convert.ToInt32(DataManager.GetValue(String.Format("SELECT COUNT(1) AS Cant FROM AspNetUsers where UserName='{0}'", Email.Replace("'", "''")))) > 0)
+                if (Convert.ToInt32(DataManager.GetValue(String.Format("SELECT COUNT(1) AS Cant FROM AspNetUsers where UserName='{0}'", UserName.Replace("'", "''")))) > 0)
                 {
-                    throw new InvalidOperationException(String.Format("Ya existe un usuario con login {0}", Email));
+                    throw new InvalidOperationException(String.Format("Ya existe un usuario con login {0}", UserName));
                 }
 
                 var User = new EntityObject("sysUser", Ret.ConfToken);
@@ -122,7 +122,7 @@ namespace garroZo
                 User["EmailConfirmed"] = false;
                 User["Name"] = Entity["Nombre"];
                 User["SurName"] = Entity["Apellidos"];
-                User["UserName"] = Email;
+                User["UserName"] = UserName;
                 User["Reference"] = Entity["IdEmpleado"];
                 User["SubReference"] = Entity.DataManager.GetValue(String.Format("SELECT IdDelegacion FROM Departamentos where IdDepartamento={0}", Entity["IdDepartamento"]));
                 User["CultureId"] = "es-ES";
@@ -141,7 +141,7 @@ namespace garroZo
                 {
                     // If the row exists anyway, it counts as created, and the insert's exception
                     // is only a warning.
-                    if (Convert.ToInt32(DataManager.GetValue(String.Format("SELECT COUNT(1) AS Cant FROM AspNetUsers where UserName='{0}'", Email.Replace("'", "''")))) > 0)
+                    if (Convert.ToInt32(DataManager.GetValue(String.Format("SELECT COUNT(1) AS Cant FROM AspNetUsers where UserName='{0}'", UserName.Replace("'", "''")))) > 0)
                     {
                         Ret.Success = true;
                         Ret.WarningMessage = "El usuario se ha creado con excepciones: \r\n" + User.LastException.Message;
